@@ -69,7 +69,7 @@ Public Class MainTests
             Assert.Equal("", form.txtRootFolder.Text)
             Assert.False(form.cmbCostume.Enabled OrElse form.cmbZone.Enabled OrElse form.btnPatch.Enabled)
         End Using
-        Assert.Equal(0, Answered)
+        Assert.Equal(0, Unanswered)
     End Sub
 
     <Fact>
@@ -161,7 +161,7 @@ Public Class MainTests
 
 #Region "Helpers"
 
-    Private Answered As Integer
+    Private Unanswered As Integer
 
     ''' <summary>
     ''' Shows a main form and clicks Browse, answering the folder dialog with Game and then any
@@ -173,14 +173,14 @@ Public Class MainTests
         Dim timer As New Timer With {.Interval = 100}
         form.Show()
         form.fbdFolderBrowse.SelectedPath = Game
-        Answered = dialogs
+        Unanswered = dialogs
         AddHandler timer.Tick,
             Sub()
                 For Each open As Form In Application.OpenForms
                     If open.AcceptButton IsNot Nothing AndAlso Not answeredForms.Contains(open) Then
                         answeredForms.Add(open)
-                        Answered -= 1
-                        If Answered = 0 Then timer.Stop()
+                        Unanswered -= 1
+                        If Unanswered = 0 Then timer.Stop()
                         open.AcceptButton.PerformClick()
                         Exit For
                     End If
