@@ -98,7 +98,7 @@ Public Class main
             FileOpen(iFile, txtRootFolder.Text & "\SYSDIR\EBOOT.BIN", OpenMode.Binary, OpenAccess.Read)
         Catch exc As Exception
             Log("ERROR: Unable to open EBOOT.BIN for verification (" & exc.ToString & ")")
-            Exit Function
+            Return -1
         End Try
         ' One open handle serves both checks. Every read gives an explicit position, so nothing
         ' needs rewinding between the NewFP and OriginalFP tests.
@@ -128,7 +128,7 @@ Public Class main
                     FileOpen(iFile, txtRootFolder.Text & "\SYSDIR\BOOT.BIN", OpenMode.Binary, OpenAccess.Read)
                 Catch exc As Exception
                     Log("ERROR: Unable to open BOOT.BIN for verification (" & exc.ToString & ")")
-                    Exit Function
+                    Return FpFlow
                 End Try
                 If CheckFingerprint(iFile, NewFP) Then
                     FileClose(iFile)
@@ -162,7 +162,7 @@ Public Class main
                 FileOpen(iFile, txtRootFolder.Text & "\SYSDIR\EBOOT.BIN", OpenMode.Binary, OpenAccess.ReadWrite)
             Catch exc As Exception
                 Log("ERROR: Unable to open EBOOT.BIN for filter location patch (" & exc.ToString & ")")
-                Exit Function
+                Return -1
             End Try
 
             ' A fixed-size array with ArrayIsDynamic False reads exactly 2 bytes and no length

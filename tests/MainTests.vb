@@ -107,7 +107,7 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub Patch_OriginalEbootWithoutBoot_RefusesLocationButPatchesCostume()
+    Public Sub Patch_OriginalEbootWithoutUsableBoot_RefusesLocationButPatchesCostume()
         MakeEboot(Eboot, OriginalEboot)
         MakeSharc()
         Dim before As Byte() = File.ReadAllBytes(Eboot)
@@ -119,6 +119,15 @@ Public Class MainTests
         Assert.Equal(before, File.ReadAllBytes(Eboot))
         AssertCostume(0, 6329)
         AssertCostume(2, 6271)
+
+        ' A BOOT.BIN that another program holds locked cannot be opened.
+        MakeEboot(Path.Combine(Game, "SYSDIR", "BOOT.BIN"), PatchedEboot)
+        Using form As main = Browse(), locked As New FileStream(Path.Combine(Game, "SYSDIR", "BOOT.BIN"), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            form.btnPatch.PerformClick()
+            Assert.Contains("ERROR: Unable to open BOOT.BIN for verification", form.txtLog.Text)
+            Assert.Contains("ERROR: Unable to apply location patch!", form.txtLog.Text)
+        End Using
+        Assert.Equal(before, File.ReadAllBytes(Eboot))
     End Sub
 
     <Fact>
