@@ -15,6 +15,7 @@ Public Class MainTests
 
     Private ReadOnly Game As String = Path.Combine(Path.GetTempPath(), "sh0test-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Eboot As String = Path.Combine(Game, "SYSDIR", "EBOOT.BIN")
+    Private ReadOnly Boot As String = Path.Combine(Game, "SYSDIR", "BOOT.BIN")
     Private ReadOnly Sharc As String = Path.Combine(Game, "USRDIR", "SH.ARC")
 
     Public Sub New()
@@ -94,7 +95,7 @@ Public Class MainTests
     <Fact>
     Public Sub Patch_OriginalEbootWithValidBoot_RestoresKeepsBackupAndPatches()
         MakeEboot(Eboot, OriginalEboot)
-        MakeEboot(Path.Combine(Game, "SYSDIR", "BOOT.BIN"), PatchedEboot)
+        MakeEboot(Boot, PatchedEboot)
         MakeSharc()
         Using form As main = Browse()
             form.cmbZone.SelectedIndex = 87  ' TO_RecordsOffice
@@ -121,8 +122,8 @@ Public Class MainTests
         AssertCostume(2, 6271)
 
         ' A BOOT.BIN that another program holds locked cannot be opened.
-        MakeEboot(Path.Combine(Game, "SYSDIR", "BOOT.BIN"), PatchedEboot)
-        Using form As main = Browse(), locked As New FileStream(Path.Combine(Game, "SYSDIR", "BOOT.BIN"), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        MakeEboot(Boot, PatchedEboot)
+        Using form As main = Browse(), locked As New FileStream(Boot, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
             form.btnPatch.PerformClick()
             Assert.Contains("ERROR: Unable to open BOOT.BIN for verification", form.txtLog.Text)
             Assert.Contains("ERROR: Unable to apply location patch!", form.txtLog.Text)
