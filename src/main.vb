@@ -690,12 +690,12 @@ Public Class main
     ''' For example, 7F 18 00 00 gives 6271. The loop counter is Int16, so pos + len - 1 must not
     ''' exceed 32767.
     ''' </summary>
-    Private Function GetLittleEndian(ByVal iInput As Int16, ByVal pos As Long, ByVal len As Int16) As Long
+    Private Function GetLittleEndian(ByVal iInput As Integer, ByVal pos As Long, ByVal len As Int16) As Long
         Dim tmpByte As Byte = 0
         Dim tmpInt As Double = 0
         For i As Int16 = pos + len - 1 To pos Step -1
             tmpInt *= 256
-            FileGet(CType(iInput, Integer), tmpByte, i)
+            FileGet(iInput, tmpByte, i)
             tmpInt += tmpByte
         Next
         Return CLng(tmpInt)
@@ -732,8 +732,7 @@ Public Class main
             Log("ERROR: File open error while loading costume data (" & exc.ToString & ")")
             Exit Sub
         End Try
-        ' iFile is narrowed to Int16 only for this call's signature.
-        tmpLong = GetLittleEndian(CType(iFile, Int16), Costumes(0).NameReference, 4)
+        tmpLong = GetLittleEndian(iFile, Costumes(0).NameReference, 4)
         For i As Integer = 0 To Costumes.Length - 1
             If Costumes(i).NamePosition = tmpLong Then
                 Me.cmbCostume.SelectedIndex = i
