@@ -27,7 +27,7 @@ Public Class MainTests
         Directory.Delete(Game, True)
     End Sub
 
-#Region "Jobs"
+#Region "Start, Browse, Patch and Readme"
 
     <Fact>
     Public Sub Start_ListsEveryCostumeAndZone_AndWaitsForAFolder()
